@@ -166,14 +166,14 @@ Public Class Form1
 
         TextBox1.AppendText("DHCPプロトコルで検出中・・・。（約70秒かかります）このプロトコルでは起動直後のCanonカメラしか検出できません。また、ポート番号は正確に取得できません。" & System.Environment.NewLine)
         Flg = False
-        OldTime = Timer()
-        While Timer() - OldTime < 70 And Timer() >= OldTime And Flg = False
+        OldTime = DateAndTime.Timer()
+        While DateAndTime.Timer() - OldTime < 70 And DateAndTime.Timer() >= OldTime And Flg = False
             System.Windows.Forms.Application.DoEvents()
             If searchStopFlag = True Then Exit While
         End While
         Threading.Interlocked.Exchange(stopFlg, 1)
-        OldTime = Timer()
-        While Timer() - OldTime < 3 And Timer() >= OldTime And Flg = False
+        OldTime = DateAndTime.Timer()
+        While DateAndTime.Timer() - OldTime < 3 And DateAndTime.Timer() >= OldTime And Flg = False
             System.Windows.Forms.Application.DoEvents()
             Flg = DHCPListenerThread.Join(0)
         End While

@@ -19,6 +19,11 @@ Public Class cs_UPnP
     ''' </summary>
     Delegate Sub SetDataFromUPnPDelegate(ByVal type As Integer, ByVal MAC As String, ByVal IP As String, ByVal Port As String, ByVal CamTitle As String, ByVal Manufacturer As String, ByVal CamNameByVal As String)
 
+    Public Sub New(ByVal Form As Form1)
+        F1 = Form
+        SetData = AddressOf F1.SetDataFromUPnP
+    End Sub
+
     Public Sub StartDiscover()
         Call DiscoverMain()
     End Sub
