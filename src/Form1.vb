@@ -70,7 +70,8 @@ Public Class Form1
 
         Call SearchInitialize()
         TextBox1.AppendText("Panasonicプロトコルで検出中・・・ ")
-        remoteHost = "255.255.255.255"
+        remoteHost = cs_IniFileHandler.GetIniString("BROADCAST")
+        If remoteHost = "" Then remoteHost = "255.255.255.255"
         remotePort = 10670
         localPort = 10669
         Try
@@ -100,7 +101,8 @@ Public Class Form1
         If searchStopFlag = False Then
             TextBox1.AppendText(CStr(findCount(0)) & "台" & System.Environment.NewLine)
             TextBox1.AppendText("SONYプロトコルで検出中・・・ ")
-            remoteHost = "255.255.255.255"
+            remoteHost = cs_IniFileHandler.GetIniString("BROADCAST")
+            If remoteHost = "" Then remoteHost = "255.255.255.255"
             remotePort = &H94C
             localPort = &HE128
             Try
@@ -716,6 +718,8 @@ Public Class Form1
         Dim RequestGuid As Guid
         Dim RequestBytes As Byte()
         Dim e As Exception
+        Dim MulticastHost As String = cs_IniFileHandler.GetIniString("MULTICAST")
+        If MulticastHost = "" Then MulticastHost = "239.255.255.250"
 
         While (Threading.Interlocked.CompareExchange(stopFlg, 0, 0) = 0) And ((failCount < 10) And (successCount = 0))
             Try
@@ -728,7 +732,7 @@ Public Class Form1
                                     "</a:MessageID><a:ReplyTo><a:Address>http://schemas.xmlsoap.org/ws/2004/08/addressing/role/anonymous</a:Address></a:ReplyTo><a:To s:mustUnderstand=""1"">urn:schemas-xmlsoap-org:ws:2005:04:discovery</a:To></s:Header><s:Body><Probe xmlns=""http://schemas.xmlsoap.org/ws/2005/04/discovery""><d:Types xmlns:d=""http://schemas.xmlsoap.org/ws/2005/04/discovery"" xmlns:dp0=""http://www.onvif.org/ver10/network/wsdl"">dp0:NetworkVideoTransmitter</d:Types></Probe></s:Body></s:Envelope>"
 
                 RequestBytes = System.Text.Encoding.UTF8.GetBytes(RequestDataString)
-                UDPOnvif.Send(RequestBytes, RequestBytes.Length, "239.255.255.250", 3702)
+                UDPOnvif.Send(RequestBytes, RequestBytes.Length, MulticastHost, 3702)
                 While Threading.Interlocked.CompareExchange(stopFlg, 0, 0) = 0
                     Try
                         System.Threading.Thread.Sleep(5)

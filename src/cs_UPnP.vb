@@ -35,7 +35,8 @@ Public Class cs_UPnP
     Private Sub DiscoverMain()
 
         '検索文字列送信エンドポイント設定
-        Me.remoteHost = "239.255.255.250"
+        Me.remoteHost = cs_IniFileHandler.GetIniString("MULTICAST")
+        If Me.remoteHost = "" Then Me.remoteHost = "239.255.255.250"
         Me.remotePort = 1900
 
         Dim i As Integer
