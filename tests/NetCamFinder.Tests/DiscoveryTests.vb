@@ -1,0 +1,105 @@
+''' <summary>Starts the camera stand-in (stubs/cameras) on loopback for the search tests.</summary>
+Public Class CameraStandInFixture
+    Implements IDisposable
+
+    Private ReadOnly StandIn As Process
+
+    Public Sub New()
+        StandIn = Process.Start(New ProcessStartInfo("mono", "CameraStandIn.exe cameras.txt") With {
+                                .UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.StartsWith("ready", StandIn.StandardOutput.ReadLine())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StandIn.Kill()
+        StandIn.WaitForExit()
+    End Sub
+End Class
+
+''' <summary>Jobs 2 to 5 through Form1, with the ini pointing BROADCAST and MULTICAST at 127.0.0.1.</summary>
+Public Class DiscoveryTests
+    Implements IClassFixture(Of CameraStandInFixture)
+
+    Public Sub New(standIn As CameraStandInFixture)
+        IO.File.WriteAllText("NetCamFinder.ini", "[GENERAL]" & vbCrLf & "BROADCAST=127.0.0.1" & vbCrLf & "MULTICAST=127.0.0.1" & vbCrLf)
+    End Sub
+
+    Private Shared Function Rows(f As Form1) As String()
+        Return f.DataGridView1.Rows.Cast(Of DataGridViewRow)().Select(
+            Function(r) String.Join(",", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) CStr(c.Value)))).ToArray()
+    End Function
+
+    ''' <summary>Runs a search button's click; after each tick of a timer that the click's DoEvents loop serves, presses 中止 once stopWhen holds.</summary>
+    Private Shared Sub Search(f As Form1, button As Button, Optional stopWhen As Func(Of Boolean) = Nothing)
+        Using t As New Timer With {.Interval = 200}
+            AddHandler t.Tick, Sub()
+                                   If stopWhen IsNot Nothing AndAlso stopWhen() Then
+                                       t.Stop()
+                                       f.ButtonStop.PerformClick()
+                                   End If
+                               End Sub
+            f.Show()
+            t.Start()
+            button.PerformClick()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpnpUdpSearchListsPanasonicSonyAndUpnpCamerasSortedByIp()
+        Using f As New Form1()
+            Search(f, f.ButtonStart)
+            Assert.Equal({"1,127.0.0.31,80,,SNC-CH110,SONY,080046a20031",
+                          "2,127.0.0.32,8000,,SNC-EB600,SONY,080046a20032",
+                          "3,127.0.0.41,80,AXIS M1065-LW,M1065-LW,AXIS,00408cb30041",
+                          "4,127.0.0.42,8081,AXIS P1365,P1365,AXIS,00408cb30042",
+                          "5,127.0.0.71,8080,Parking,SP306H,Panasonic,0080f0a10071",
+                          "6,127.0.0.72,80,Entrance,SW396,Panasonic,0080f0a10072"}, Rows(f))
+            Assert.Equal("Panasonicプロトコルで検出中・・・ 2台" & vbCrLf & "SONYプロトコルで検出中・・・ 2台" & vbCrLf &
+                         "UPnPプロトコルで検出中・・・ 3台" & vbCrLf & "6台のカメラを検出しました。" & vbCrLf & "【検出終了】",
+                         f.TextBox1.Text.Replace(Environment.NewLine, vbCrLf))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DhcpSearchListsCanonCameras()
+        Using f As New Form1()
+            Search(f, f.ButtonStartDhcp, Function() f.DataGridView1.Rows.Count = 2)
+            Assert.Equal({"1,127.0.0.51,80,,VB-M40,Canon,00001ec40051",
+                          "2,127.0.0.52,80,,VB-H43,Canon,00001ec40052"}, Rows(f))
+            Assert.EndsWith("2台のカメラを検出しました。" & Environment.NewLine & "【検出終了】", f.TextBox1.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OnvifSearchListsEachMacOnce()
+        Using f As New Form1()
+            Search(f, f.ButtonStartOnvif)
+            Assert.Equal({"1,127.0.0.61,80,Front Door,Onvif M3045-V,,accc8ed50061",
+                          "2,127.0.0.62,8000,Warehouse,Onvif DS-2CD2043G0-I,,4cbd8fd50062"}, Rows(f))
+            Assert.StartsWith("Onvifプロトコルで検出中・・・ 2台", f.TextBox1.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopEndsARunningSearchEarly()
+        Using f As New Form1()
+            Search(f, f.ButtonStart, Function() True)
+            Assert.Contains("終了処理中です。しばらくお待ち下さい。", f.TextBox1.Text)
+            Assert.DoesNotContain("SONY", f.TextBox1.Text)
+            Assert.EndsWith("【検出終了】", f.TextBox1.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TakenPortIsReportedAndTheSearchGoesOn()
+        ' Held as another tool holds it: Mono's own sockets allow address reuse, which would let Form1 bind too.
+        Using taken As New Net.Sockets.Socket(Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp), f As New Form1()
+            taken.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, False)
+            taken.Bind(New Net.IPEndPoint(Net.IPAddress.Any, 10669))
+            Search(f, f.ButtonStart)
+            Assert.StartsWith("Panasonicプロトコルで検出中・・・ エラー：ポートが使用されています。他の検知ツールが動作していませんか？" &
+                              Environment.NewLine & "0台" & Environment.NewLine & "SONYプロトコルで検出中・・・ 2台", f.TextBox1.Text)
+        End Using
+    End Sub
+
+End Class
