@@ -247,7 +247,12 @@ Public Class Form1
             End If
             Try
                 WebAddress = New UriBuilder(Uri.UriSchemeHttp, ServerHost, PortValue).Uri.AbsoluteUri
-                System.Diagnostics.Process.Start(WebAddress)
+                ' Mono (6.6 and later) no longer hands a URL to xdg-open itself.
+                If Environment.OSVersion.Platform = PlatformID.Unix Then
+                    System.Diagnostics.Process.Start("xdg-open", WebAddress)
+                Else
+                    System.Diagnostics.Process.Start(WebAddress)
+                End If
             Catch ex
             End Try
         End If
