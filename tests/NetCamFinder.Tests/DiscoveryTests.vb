@@ -1,47 +1,9 @@
-''' <summary>Starts the camera stand-in (stubs/cameras) on loopback for the search tests.</summary>
-Public Class CameraStandInFixture
-    Implements IDisposable
-
-    Private ReadOnly StandIn As Process
-
-    Public Sub New()
-        StandIn = Process.Start(New ProcessStartInfo("mono", "CameraStandIn.exe cameras.txt") With {
-                                .UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("ready", StandIn.StandardOutput.ReadLine())
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StandIn.Kill()
-        StandIn.WaitForExit()
-    End Sub
-End Class
-
 ''' <summary>Jobs 2 to 5 through Form1, with the ini pointing BROADCAST and MULTICAST at 127.0.0.1.</summary>
 Public Class DiscoveryTests
     Implements IClassFixture(Of CameraStandInFixture)
 
     Public Sub New(standIn As CameraStandInFixture)
-        IO.File.WriteAllText("NetCamFinder.ini", "[GENERAL]" & vbCrLf & "BROADCAST=127.0.0.1" & vbCrLf & "MULTICAST=127.0.0.1" & vbCrLf)
-    End Sub
-
-    Private Shared Function Rows(f As Form1) As String()
-        Return f.DataGridView1.Rows.Cast(Of DataGridViewRow)().Select(
-            Function(r) String.Join(",", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) CStr(c.Value)))).ToArray()
-    End Function
-
-    ''' <summary>Runs a search button's click; after each tick of a timer that the click's DoEvents loop serves, presses 中止 once stopWhen holds.</summary>
-    Private Shared Sub Search(f As Form1, button As Button, Optional stopWhen As Func(Of Boolean) = Nothing)
-        Using t As New Timer With {.Interval = 200}
-            AddHandler t.Tick, Sub()
-                                   If stopWhen IsNot Nothing AndAlso stopWhen() Then
-                                       t.Stop()
-                                       f.ButtonStop.PerformClick()
-                                   End If
-                               End Sub
-            f.Show()
-            t.Start()
-            button.PerformClick()
-        End Using
+        WriteIni("BROADCAST=127.0.0.1", "MULTICAST=127.0.0.1")
     End Sub
 
     <Fact>

@@ -1,18 +1,13 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Jobs 1, 6, 8 and 9 through Form1 as My.Application makes it; the ini is NetCamFinder.ini in
-''' the working directory, where IniPath() points under Mono.
+''' Jobs 1, 6, 8 and 9 through Form1 as My.Application makes it, before any search.
 ''' </summary>
 Public Class Form1Tests
 
-    Private Shared Sub WriteIni(ByVal left As String, ByVal top As String)
-        IO.File.WriteAllText("NetCamFinder.ini", "[GENERAL]" & vbCrLf & "LEFT=" & left & vbCrLf & "TOP=" & top & vbCrLf)
-    End Sub
-
     <Fact>
     Public Sub StartShowsTitleWithVersionAtIniPosition()
-        WriteIni("150", "90")
+        WriteIni("LEFT=150", "TOP=90")
         Using f As New Form1()
             f.Show()
             Assert.Equal("NetCam Finder V2  " & GetType(Form1).Assembly.GetName().Version.ToString(), f.Text)
@@ -23,7 +18,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub StartClampsIniPositionToTheScreens()
-        WriteIni("-40", "99999")
+        WriteIni("LEFT=-40", "TOP=99999")
         Using f As New Form1()
             f.Show()
             Assert.Equal(0, f.Left)
@@ -33,7 +28,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub CloseWritesPositionToIni()
-        WriteIni("10", "20")
+        WriteIni("LEFT=10", "TOP=20")
         Dim f As New Form1()
         f.Show()
         f.Left = 210
