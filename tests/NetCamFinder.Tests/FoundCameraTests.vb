@@ -30,7 +30,7 @@ Public Class FoundCameraTests
 
     <Fact>
     Public Sub DoubleClickOpensTheCameraAndNothingForAnInvalidHost()
-        ' A stand-in for the browser, first on PATH: Mono's Process.Start of a URL runs xdg-open.
+        ' A stand-in for the browser, first on PATH: under Mono the program hands the URL to xdg-open.
         Dim bin As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
         Dim opened As String = IO.Path.Combine(bin, "opened")
         IO.File.WriteAllText(IO.Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$@"" >> """ & opened & """" & vbLf)
