@@ -94,6 +94,7 @@ Public Class Form1
             End While
             UDP.Close()
         Catch ex As Exception
+            If UDP IsNot Nothing Then UDP.Close()
             TextBox1.AppendText("エラー：ポートが使用されています。他の検知ツールが動作していませんか？" & System.Environment.NewLine)
             Beep()
         End Try
@@ -125,6 +126,7 @@ Public Class Form1
                 End While
                 UDP.Close()
             Catch ex As Exception
+                If UDP IsNot Nothing Then UDP.Close()
                 TextBox1.AppendText("エラー：ポートが使用されています。他の検知ツールが動作していませんか？" & System.Environment.NewLine)
                 Beep()
             End Try
@@ -177,7 +179,7 @@ Public Class Form1
         OldTime = DateAndTime.Timer()
         While DateAndTime.Timer() - OldTime < 3 And DateAndTime.Timer() >= OldTime And Flg = False
             System.Windows.Forms.Application.DoEvents()
-            Flg = DHCPListenerThread.Join(0)
+            Flg = DHCPListenerThread Is Nothing OrElse DHCPListenerThread.Join(0)
         End While
         Try
             UDPDHCP.Close()
@@ -336,12 +338,12 @@ Public Class Form1
 
         If DataGridView1.Rows.Count > 0 Then
             For LineIndex = 0 To DataGridView1.Rows.Count - 1
-                ipSplit2 = DataGridView1.Rows(LineIndex).Cells(1).Value.Split(".")
+                If DataGridView1.Rows(LineIndex).Cells(6).Value = LCase(MAC) Then
+                    Exit For
+                End If
+                ipSplit2 = Split(DataGridView1.Rows(LineIndex).Cells(1).Value, ".")
                 If UBound(ipSplit2) >= 3 Then
                     dataIP = String.Format("{0:000}", CInt(ipSplit2(0))) + "." + String.Format("{0:000}", CInt(ipSplit2(1))) + "." + String.Format("{0:000}", CInt(ipSplit2(2))) + "." + String.Format("{0:000}", CInt(ipSplit2(3)))
-                    If DataGridView1.Rows(LineIndex).Cells(6).Value = LCase(MAC) Then
-                        Exit For
-                    End If
                     If String.Compare(updownIP, dataIP) < 0 Then
                         DataGridView1.Rows.Insert(LineIndex)
                         Exit For
@@ -530,7 +532,7 @@ Public Class Form1
                                 End If
                             Next
                             Trace.WriteLine("DHCP:" & DataString)
-                            If DataString.IndexOf("VB-") > 0 Then
+                            If DataString.IndexOf("VB-") >= 0 Then
                                 Dim tagIndex As Integer = i + 2
                                 While tagIndex < UBound(rcvBytes)
                                     tagCode = rcvBytes(tagIndex)
@@ -757,7 +759,8 @@ Public Class Form1
                     End Try
                 End While
             Catch ex As Exception
-                TextBox1.AppendText("エラー：ポートが使用されています。他の検知ツールが動作していませんか？" & System.Environment.NewLine)
+                Me.Invoke(Sub() TextBox1.AppendText("エラー：ポートが使用されています。他の検知ツールが動作していませんか？" & System.Environment.NewLine))
+                If UDPOnvif IsNot Nothing Then UDPOnvif.Close()
                 Exit While
             End Try
             UDPOnvif.Close()

@@ -85,12 +85,13 @@ Public Class cs_UPnP
                     Try
                         Threading.Thread.Sleep(5)
                         buf = Me.UDP.Receive(toEP)
+                        ' A reply naming 127.0.0.1 is skipped, and receiving goes on.
+                        If System.Text.Encoding.UTF8.GetString(buf).IndexOf("127.0.0.1") > 0 Then
+                            Continue While
+                        End If
                         ' 受信データ格納
                         ReDim Preserve strRecData(RecNum)
                         strRecData(RecNum) = System.Text.Encoding.UTF8.GetString(buf)
-                        If strRecData(RecNum).IndexOf("127.0.0.1") > 0 Then
-                            Throw New Exception
-                        End If
                         RecCount = RecCount + 1 ' 受注数
                         RecNum = RecNum + 1     ' 配列数
                     Catch ex As Exception
@@ -108,6 +109,7 @@ Public Class cs_UPnP
             Catch
                 ' An error outside the receive loop, such as a failed send, ends the search
                 ' without retrying.
+                If Me.UDP IsNot Nothing Then Me.UDP.Close()
                 GoTo discoverEnd
             End Try
 retry:
@@ -147,9 +149,10 @@ retry:
                     Exit Do
                 End If
 
-                If strLocation.IndexOf("LOCATION:") >= 0 Then
+                ' Header names are case-insensitive.
+                If strLocation.IndexOf("LOCATION:", StringComparison.OrdinalIgnoreCase) >= 0 Then
 
-                    strLocation = Trim(strLocation.Replace("LOCATION:", ""))
+                    strLocation = Trim(Replace(strLocation, "LOCATION:", "", Compare:=CompareMethod.Text))
 
                     bolFlg = False
 
@@ -177,11 +180,15 @@ retry:
         For i = 0 To UBound(strLocations)
             If (Threading.Interlocked.CompareExchange(F1.stopFlg, 0, 0) <> 0) Then Exit For
 
-            ' Skips the Nothing slot left when no LOCATION header was found.
+            ' Skips the Nothing slot left when no LOCATION header was found, and a device whose
+            ' description cannot be fetched or read.
             If Len(strLocations(i)) > 0 Then
-                strData = GetLocationData(strLocations(i))
-                strDatas = GetDataFromXml(strData)
-                CheckAndSetData(strDatas)
+                Try
+                    strData = GetLocationData(strLocations(i))
+                    strDatas = GetDataFromXml(strData)
+                    CheckAndSetData(strDatas)
+                Catch
+                End Try
             End If
         Next i
 
@@ -324,8 +331,8 @@ discoverEnd:
         Dim strData As String
         strData = strResult
 
-        ' The "===" marker splits into empty parts, which never pass the check below.
-        strArray = strData.Split(CType("=", Char))
+        ' The part before the "===" marker is empty and never passes the check below.
+        strArray = strData.Split(New String() {"==="}, StringSplitOptions.None)
 
         If UBound(strArray) >= 0 Then
             Dim i As Integer
@@ -375,7 +382,7 @@ discoverEnd:
                     If strLine.StartsWith(strTemp) Then
                         strString = LTrim(strLine.Replace(strTemp, ""))
 
-                        strString = strString.Replace("http://", "").Replace("/", "")
+                        strString = strString.Replace("http://", "").Split("/")(0)
                         If strString.IndexOf(":") > 0 Then
                             If strString.IndexOf(":") < strString.Length Then
                                 strIP = strString.Substring(0, strString.IndexOf(":"))

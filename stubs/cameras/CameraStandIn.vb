@@ -1,8 +1,10 @@
 ' Stand-in for network cameras (devices): plays every camera in cameras.txt on its own loopback
 ' address. It answers Panasonic (UDP 10670), Sony (UDP 2380), SSDP (UDP 1900, with an HTTP device
-' description on port 49152 of the camera's address) and WS-Discovery (UDP 3702), replying from the
-' camera's address, and sends each Canon camera's DHCP request to UDP 67 of 127.0.0.1 every three
-' seconds. Every packet is built from the camera data, in the formats Form1.vb and cs_UPnP.vb parse.
+' description on port 49152 of the camera's address; an "ssdp" device answers the search but serves
+' no description) and WS-Discovery (UDP 3702), replying from the camera's address, and sends each
+' Canon camera's DHCP request to UDP 67 of 127.0.0.1 every three seconds (a camera with no address
+' yet sends it from any address, without option 50). Every packet is built from the camera data, in
+' the formats Form1.vb and cs_UPnP.vb parse.
 Module CameraStandIn
 
     Class Camera
@@ -21,7 +23,7 @@ Module CameraStandIn
         Next
         Listen(10670, "panasonic", AddressOf PanasonicReply)
         Listen(2380, "sony", AddressOf SonyReply)
-        Listen(1900, "upnp", AddressOf SsdpReply)
+        Listen(1900, "ssdp upnp", AddressOf SsdpReply)
         Listen(3702, "onvif", AddressOf OnvifReply)
         For Each c As Camera In CamerasOf("upnp")
             ServeDescription(c)
@@ -30,7 +32,7 @@ Module CameraStandIn
         Do
             For Each c As Camera In CamerasOf("dhcp")
                 Dim request As Byte() = DhcpRequest(c)
-                Using sender As New UdpClient(New IPEndPoint(IPAddress.Parse(c.Address), 0))
+                Using sender As New UdpClient(New IPEndPoint(If(c.Address = "", IPAddress.Any, IPAddress.Parse(c.Address)), 0))
                     sender.Send(request, request.Length, "127.0.0.1", 67)
                 End Using
             Next
@@ -38,8 +40,9 @@ Module CameraStandIn
         Loop
     End Sub
 
+    ''' <summary>The cameras of the protocol, or of any of the protocols that it names separated by spaces.</summary>
     Private Function CamerasOf(protocol As String) As IEnumerable(Of Camera)
-        Return Cameras.Where(Function(c) c.Protocol = protocol)
+        Return Cameras.Where(Function(c) protocol.Split(" "c).Contains(c.Protocol))
     End Function
 
     ''' <summary>Answers each request to the port with one reply per camera of the protocol, sent from the camera's address.</summary>
@@ -121,7 +124,7 @@ Module CameraStandIn
     Private Function SsdpReply(c As Camera, request As Byte()) As Byte()
         If Not Encoding.ASCII.GetString(request).StartsWith("M-SEARCH") Then Return Nothing
         Return Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "CACHE-CONTROL: max-age=1800" & vbCrLf & "EXT:" & vbCrLf &
-                                       "LOCATION: " & DescriptionUrl(c) & vbCrLf & "ST: upnp:rootdevice" & vbCrLf &
+                                       "Location: " & DescriptionUrl(c) & vbCrLf & "ST: upnp:rootdevice" & vbCrLf &
                                        "USN: " & Uuid(c) & "::upnp:rootdevice" & vbCrLf & vbCrLf)
     End Function
 
@@ -133,7 +136,7 @@ Module CameraStandIn
             "<device><deviceType>urn:schemas-upnp-org:device:Basic:1</deviceType><friendlyName>" & x(c.Title) & "</friendlyName>" &
             "<manufacturer>" & x(c.Maker) & "</manufacturer><modelDescription>" & x(c.Description) & "</modelDescription>" &
             "<modelName>" & x(c.Title) & "</modelName><modelNumber>" & x(c.Model) & "</modelNumber><UDN>" & Uuid(c) & "</UDN>" &
-            "<presentationURL>http://" & c.Address & ":" & c.Port & "/</presentationURL></device></root>")
+            "<presentationURL>http://" & c.Address & ":" & c.Port & "/index.html</presentationURL></device></root>")
         Dim http As New HttpListener()
         http.Prefixes.Add(DescriptionUrl(c).Replace("rootdesc.xml", ""))
         http.Start()
@@ -166,7 +169,7 @@ Module CameraStandIn
             "</d:ProbeMatch></d:ProbeMatches></s:Body></s:Envelope>")
     End Function
 
-    ' BOOTP request with options from 240: 53 (DHCPDISCOVER), 61 (type 1 + MAC), 50 (IP), 241 (sub-entry 0x21: model), 255.
+    ' BOOTP request with options from 240: 53 (DHCPDISCOVER), 61 (type 1 + MAC), 50 (IP, when it has one), 241 (sub-entry 0x21: model), 255.
     Private Function DhcpRequest(c As Camera) As Byte()
         Dim header(239) As Byte
         header(0) = 1
@@ -181,8 +184,10 @@ Module CameraStandIn
         Dim packet As New List(Of Byte)(header)
         packet.AddRange({53, 1, 1, 61, 7, 1})
         packet.AddRange(mac)
-        packet.AddRange({50, 4})
-        packet.AddRange(IPAddress.Parse(c.Address).GetAddressBytes())
+        If c.Address <> "" Then
+            packet.AddRange({50, 4})
+            packet.AddRange(IPAddress.Parse(c.Address).GetAddressBytes())
+        End If
         packet.AddRange({241, CByte(model.Length + 2), &H21, CByte(model.Length)})
         packet.AddRange(model)
         packet.Add(255)

@@ -23,12 +23,15 @@ Public Class DiscoveryTests
     End Sub
 
     <Fact>
-    Public Sub DhcpSearchListsCanonCameras()
+    Public Sub DhcpSearchListsCanonCamerasOnceEach()
+        ' Long enough for the stand-in's cameras to send their requests twice: the second is merged by MAC, also for the camera with no address yet.
+        Dim until As Date = Now.AddSeconds(7)
         Using f As New Form1()
-            Search(f, f.ButtonStartDhcp, Function() f.DataGridView1.Rows.Count = 2)
-            Assert.Equal({"1,127.0.0.51,80,,VB-M40,Canon,00001ec40051",
-                          "2,127.0.0.52,80,,VB-H43,Canon,00001ec40052"}, Rows(f))
-            Assert.EndsWith("2台のカメラを検出しました。" & Environment.NewLine & "【検出終了】", f.TextBox1.Text)
+            Search(f, f.ButtonStartDhcp, Function() Now > until)
+            Assert.Equal({"1,,80,,VB-S30D,Canon,00001ec40053",
+                          "2,127.0.0.51,80,,VB-M40,Canon,00001ec40051",
+                          "3,127.0.0.52,80,,VB-H43,Canon,00001ec40052"}, Rows(f))
+            Assert.EndsWith("3台のカメラを検出しました。" & Environment.NewLine & "【検出終了】", f.TextBox1.Text)
         End Using
     End Sub
 
@@ -54,14 +57,23 @@ Public Class DiscoveryTests
 
     <Fact>
     Public Sub TakenPortIsReportedAndTheSearchGoesOn()
-        ' Held as another tool holds it: Mono's own sockets allow address reuse, which would let Form1 bind too.
-        Using taken As New Net.Sockets.Socket(Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp), f As New Form1()
-            taken.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, False)
-            taken.Bind(New Net.IPEndPoint(Net.IPAddress.Any, 10669))
+        Using taken As Net.Sockets.Socket = Hold(10669), f As New Form1()
             Search(f, f.ButtonStart)
             Assert.StartsWith("Panasonicプロトコルで検出中・・・ エラー：ポートが使用されています。他の検知ツールが動作していませんか？" &
                               Environment.NewLine & "0台" & Environment.NewLine & "SONYプロトコルで検出中・・・ 2台", f.TextBox1.Text)
         End Using
+        Using taken As Net.Sockets.Socket = Hold(67), f As New Form1()
+            Search(f, f.ButtonStartDhcp, Function() True)
+            Assert.StartsWith("エラー：ポートが使用されています。", f.TextBox1.Text)
+            Assert.EndsWith("カメラを検出できませんでした。" & Environment.NewLine & "【検出終了】", f.TextBox1.Text)
+        End Using
     End Sub
+
+    ''' <summary>Holds the UDP port as another tool holds it: Mono's own sockets allow address reuse, which would let Form1 bind too.</summary>
+    Private Shared Function Hold(port As Integer) As Net.Sockets.Socket
+        Hold = New Net.Sockets.Socket(Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
+        Hold.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, False)
+        Hold.Bind(New Net.IPEndPoint(Net.IPAddress.Any, port))
+    End Function
 
 End Class
