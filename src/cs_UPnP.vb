@@ -43,6 +43,7 @@ Public Class cs_UPnP
         Dim j As Integer
         Dim RecNum As Integer
         Dim buf As Byte()
+        Dim strReply As String
         Dim strRecData As String()
         ReDim strRecData(0)
 
@@ -85,13 +86,14 @@ Public Class cs_UPnP
                     Try
                         Threading.Thread.Sleep(5)
                         buf = Me.UDP.Receive(toEP)
+                        strReply = System.Text.Encoding.UTF8.GetString(buf)
                         ' A reply naming 127.0.0.1 is skipped, and receiving goes on.
-                        If System.Text.Encoding.UTF8.GetString(buf).IndexOf("127.0.0.1") > 0 Then
+                        If strReply.IndexOf("127.0.0.1") > 0 Then
                             Continue While
                         End If
                         ' 受信データ格納
                         ReDim Preserve strRecData(RecNum)
-                        strRecData(RecNum) = System.Text.Encoding.UTF8.GetString(buf)
+                        strRecData(RecNum) = strReply
                         RecCount = RecCount + 1 ' 受注数
                         RecNum = RecNum + 1     ' 配列数
                     Catch ex As Exception
