@@ -152,7 +152,7 @@ retry:
                 End If
 
                 ' Header names are case-insensitive.
-                If strLocation.IndexOf("LOCATION:", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                If InStr(strLocation, "LOCATION:", CompareMethod.Text) > 0 Then
 
                     strLocation = Trim(Replace(strLocation, "LOCATION:", "", Compare:=CompareMethod.Text))
 
