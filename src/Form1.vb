@@ -497,7 +497,7 @@ Public Class Form1
         Me.Invoke(d, -1, tmp)
     End Sub
 
-    Private Sub SetData3(type As Integer, rcvBytes() As Byte)
+    Private Sub SetDataDHCP(type As Integer, rcvBytes() As Byte)
         Dim CamName As String = ""
         Dim DataString As String = ""
         Dim MacAddress As String = ""
@@ -577,7 +577,7 @@ Public Class Form1
 
     Delegate Sub DHCPListenerDelegate(ByVal type As Integer, ByVal rcvBytes As Byte())
     Sub DHCPListener()
-        Dim d As DHCPListenerDelegate = New DHCPListenerDelegate(AddressOf SetData3)
+        Dim d As DHCPListenerDelegate = New DHCPListenerDelegate(AddressOf SetDataDHCP)
         Dim rcvBytes As Byte()
         Dim remoteIP As Net.IPEndPoint = Nothing
         Dim e As Exception
