@@ -12,7 +12,6 @@ Public Class Form1
     Dim UPnPFinderThread As System.Threading.Thread
     Dim DHCPListenerThread As System.Threading.Thread
     Dim OnvifListenerThread As System.Threading.Thread
-    Dim UDPTestListenerThread As System.Threading.Thread
     Dim remoteHost As String
     Dim remotePort As Integer
     Dim localPort As Integer
@@ -151,7 +150,6 @@ Public Class Form1
 
     Private Sub ButtonStartDhcp_Click(sender As System.Object, e As System.EventArgs) Handles ButtonStartDhcp.Click
         Dim Flg As Boolean
-        Dim DumBytes(0) As Byte
         Dim OldTime As Double
 
         Call SearchInitialize()
@@ -481,7 +479,6 @@ Public Class Form1
         Dim d As UdpListenerDelegate = New UdpListenerDelegate(AddressOf SetData)
         Dim rcvBytes As Byte()
         Dim remoteIP As Net.IPEndPoint = Nothing
-        Dim e As Exception
 
         While Threading.Interlocked.CompareExchange(stopFlg, 0, 0) = 0
             System.Threading.Thread.Sleep(5)
@@ -489,7 +486,6 @@ Public Class Form1
                 rcvBytes = UDP.Receive(remoteIP)
                 Me.Invoke(d, 1, rcvBytes)
             Catch ex As Exception
-                e = ex
                 Exit While
             End Try
         End While
@@ -580,7 +576,6 @@ Public Class Form1
         Dim d As DHCPListenerDelegate = New DHCPListenerDelegate(AddressOf SetDataDHCP)
         Dim rcvBytes As Byte()
         Dim remoteIP As Net.IPEndPoint = Nothing
-        Dim e As Exception
 
         While Threading.Interlocked.CompareExchange(stopFlg, 0, 0) = 0
             System.Threading.Thread.Sleep(5)
@@ -589,7 +584,6 @@ Public Class Form1
                 Trace.WriteLine(remoteIP.Address.ToString)
                 Me.Invoke(d, 1, rcvBytes)
             Catch ex As Exception
-                e = ex
             End Try
         End While
         Dim tmp(0) As Byte
@@ -604,7 +598,6 @@ Public Class Form1
 
     Private Sub ButtonStartOnvif_Click(sender As System.Object, e As System.EventArgs) Handles ButtonStartOnvif.Click
         Dim Flg As Boolean
-        Dim DataString(2 * 1000) As String
 
         Call SearchInitialize()
         TextBox1.AppendText("Onvifプロトコルで検出中・・・ ")
@@ -634,7 +627,6 @@ Public Class Form1
         Dim XmlNodes As System.Xml.XmlNodeList
         Dim XmlNode As System.Xml.XmlNode
         Dim XmlResponse2 As String
-        Dim XmlAddress As String
         Dim UrlArray() As String
         Dim XmlResponse3 As String
 
@@ -724,7 +716,6 @@ Public Class Form1
         Dim RequestDataString As String
         Dim RequestGuid As Guid
         Dim RequestBytes As Byte()
-        Dim e As Exception
         Dim MulticastHost As String = cs_IniFileHandler.GetIniString("MULTICAST")
         If MulticastHost = "" Then MulticastHost = "239.255.255.250"
 
@@ -748,14 +739,9 @@ Public Class Form1
                         Me.Invoke(d, 1, rcvBytes, RemoteIPAddress)
                         successCount += 1
                     Catch ex As Exception
-                        e = ex
                         failCount += 1
                         Trace.WriteLine("failCount=" & failCount)
-                        If successCount > 0 Then
-                            Exit While
-                        Else
-                            Exit While
-                        End If
+                        Exit While
                     End Try
                 End While
             Catch ex As Exception
