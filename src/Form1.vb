@@ -400,21 +400,21 @@ Public Class Form1
                         i = 48
                         While i < UBound(rcvBytes)
                             If rcvBytes(i) = 0 And rcvBytes(i + 1) = 32 Then
-                                IPAddress = Convert.ToDecimal(rcvBytes(i + 4)).ToString() + "." + Convert.ToDecimal(rcvBytes(i + 5)).ToString() + "." + Convert.ToDecimal(rcvBytes(i + 6)).ToString() + "." + Convert.ToDecimal(rcvBytes(i + 7)).ToString()
+                                IPAddress = rcvBytes(i + 4).ToString() + "." + rcvBytes(i + 5).ToString() + "." + rcvBytes(i + 6).ToString() + "." + rcvBytes(i + 7).ToString()
                             End If
                             If rcvBytes(i) = 0 And rcvBytes(i + 1) = 37 Then
-                                PortNumber = Convert.ToDecimal(rcvBytes(i + 4) * 256 + rcvBytes(i + 5)).ToString()
+                                PortNumber = (rcvBytes(i + 4) * 256 + rcvBytes(i + 5)).ToString()
                             End If
                             If rcvBytes(i) = 0 And rcvBytes(i + 1) = &HA7 Then
-                                Dim Temp2(15) As Byte
-                                Array.Copy(rcvBytes, i + 4, Temp2, 0, 16)
-                                CamTitle = System.Text.Encoding.UTF8.GetString(Temp2)
+                                Dim CamTitleBytes(15) As Byte
+                                Array.Copy(rcvBytes, i + 4, CamTitleBytes, 0, 16)
+                                CamTitle = System.Text.Encoding.UTF8.GetString(CamTitleBytes)
                                 CamTitle = CamTitle.Replace(Chr(0), "")
                             End If
                             If rcvBytes(i) = 0 And rcvBytes(i + 1) = &HA8 Then
-                                Dim Temp3(15) As Byte
-                                Array.Copy(rcvBytes, i + 4, Temp3, 0, 16)
-                                CamName = System.Text.Encoding.UTF8.GetString(Temp3)
+                                Dim CamNameBytes(15) As Byte
+                                Array.Copy(rcvBytes, i + 4, CamNameBytes, 0, 16)
+                                CamName = System.Text.Encoding.UTF8.GetString(CamNameBytes)
                                 CamName = CamName.Replace(Chr(0), "")
                             End If
                             i += rcvBytes(i + 2) * 256 + rcvBytes(i + 3) + 4
@@ -623,12 +623,12 @@ Public Class Form1
         Dim CamName As String = ""
         Dim Manufacturer As String = ""
         Dim XmlDoc As System.Xml.XmlDocument
-        Dim XmlResponse As String
+        Dim XmlScopes As String
         Dim XmlNodes As System.Xml.XmlNodeList
         Dim XmlNode As System.Xml.XmlNode
-        Dim XmlResponse2 As String
+        Dim XmlValue As String
         Dim UrlArray() As String
-        Dim XmlResponse3 As String
+        Dim XmlXAddrs As String
 
         If type = 1 Then
             DataString = System.Text.Encoding.UTF8.GetString(rcvBytes)
@@ -636,14 +636,14 @@ Public Class Form1
             XmlDoc.XmlResolver = Nothing
             XmlDoc.LoadXml(DataString)
 
-            XmlResponse = ""
-            XmlResponse2 = ""
+            XmlScopes = ""
+            XmlValue = ""
             XmlNodes = XmlDoc.GetElementsByTagName("wsa:Address")
             For Each XmlNode In XmlNodes
-                XmlResponse2 = XmlNode.InnerText
+                XmlValue = XmlNode.InnerText
             Next
-            If XmlResponse2.Length > 12 Then
-                MacAddress = XmlResponse2.Substring(XmlResponse2.Length - 12).ToLower
+            If XmlValue.Length > 12 Then
+                MacAddress = XmlValue.Substring(XmlValue.Length - 12).ToLower
             End If
 
             For i = 0 To DataGridView1.Rows.Count - 1
@@ -658,38 +658,38 @@ Public Class Form1
                 XmlNodes = XmlDoc.GetElementsByTagName("d:Scopes")
             End If
             For Each XmlNode In XmlNodes
-                XmlResponse = XmlNode.InnerText
+                XmlScopes = XmlNode.InnerText
             Next
-            UrlArray = XmlResponse.Split(" ")
+            UrlArray = XmlScopes.Split(" ")
             If UBound(UrlArray) >= 0 Then
                 For i = 0 To UBound(UrlArray)
                     If UrlArray(i).IndexOf("hardware") > 0 Then
-                        XmlResponse2 = UrlArray(i).Replace("onvif://www.onvif.org/hardware/", "")
-                        CamName = "Onvif " & XmlResponse2
+                        XmlValue = UrlArray(i).Replace("onvif://www.onvif.org/hardware/", "")
+                        CamName = "Onvif " & XmlValue
                     ElseIf UrlArray(i).IndexOf("name") > 0 Then
-                        XmlResponse2 = UrlArray(i).Replace("onvif://www.onvif.org/name/", "")
-                        XmlResponse2 = XmlResponse2.Replace("%20", " ")
-                        CamTitle = XmlResponse2
+                        XmlValue = UrlArray(i).Replace("onvif://www.onvif.org/name/", "")
+                        XmlValue = XmlValue.Replace("%20", " ")
+                        CamTitle = XmlValue
                     End If
                 Next
             End If
 
-            XmlResponse3 = ""
+            XmlXAddrs = ""
             If DataString.IndexOf("wsdd:XAddrs") > 0 Then
                 XmlNodes = XmlDoc.GetElementsByTagName("wsdd:XAddrs")
             Else
                 XmlNodes = XmlDoc.GetElementsByTagName("d:XAddrs")
             End If
             For Each XmlNode In XmlNodes
-                XmlResponse3 = XmlNode.InnerText
+                XmlXAddrs = XmlNode.InnerText
             Next
-            Trace.WriteLine("XAddrs:" & XmlResponse3)
-            If XmlResponse3.IndexOf("device_service") > 0 Then
-                UrlArray = XmlResponse3.Split(" ")
+            Trace.WriteLine("XAddrs:" & XmlXAddrs)
+            If XmlXAddrs.IndexOf("device_service") > 0 Then
+                UrlArray = XmlXAddrs.Split(" ")
                 If UBound(UrlArray) >= 0 Then
-                    XmlResponse2 = UrlArray(0).Replace("http://", "").Replace("/onvif/device_service", "")
-                    If XmlResponse2.IndexOf(":") > 0 Then
-                        PortNumber = XmlResponse2.Substring(XmlResponse2.IndexOf(":") + 1)
+                    XmlValue = UrlArray(0).Replace("http://", "").Replace("/onvif/device_service", "")
+                    If XmlValue.IndexOf(":") > 0 Then
+                        PortNumber = XmlValue.Substring(XmlValue.IndexOf(":") + 1)
                     Else
                         PortNumber = "80"
                     End If
