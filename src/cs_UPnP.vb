@@ -17,7 +17,7 @@ Public Class cs_UPnP
     ''' <summary>
     ''' type is 1 for a found device, and -1 with all strings empty once the search ends.
     ''' </summary>
-    Delegate Sub SetDataFromUPnPDelegate(ByVal type As Integer, ByVal MAC As String, ByVal IP As String, ByVal Port As String, ByVal CamTitle As String, ByVal Manufacturer As String, ByVal CamNameByVal As String)
+    Delegate Sub SetDataFromUPnPDelegate(ByVal type As Integer, ByVal MAC As String, ByVal IP As String, ByVal Port As String, ByVal CamTitle As String, ByVal Manufacturer As String, ByVal CamName As String)
 
     Public Sub New(ByVal Form As Form1)
         F1 = Form
@@ -80,12 +80,12 @@ Public Class cs_UPnP
                 ' Receive throws after 3 s of silence, which is how the receive loop ends.
                 Me.UDP.Client.ReceiveTimeout = 3000
 
-                Dim toEP As System.Net.IPEndPoint = Nothing
+                Dim remoteEP As System.Net.IPEndPoint = Nothing
                 ' 受信データ受信処理
                 While (Threading.Interlocked.CompareExchange(F1.stopFlg, 0, 0) = 0)
                     Try
                         Threading.Thread.Sleep(5)
-                        buf = Me.UDP.Receive(toEP)
+                        buf = Me.UDP.Receive(remoteEP)
                         strReply = System.Text.Encoding.UTF8.GetString(buf)
                         ' A reply naming 127.0.0.1 is skipped, and receiving goes on.
                         If strReply.IndexOf("127.0.0.1") > 0 Then
@@ -205,7 +205,7 @@ discoverEnd:
     ''' <summary>
     ''' Returns the description body decoded as UTF-8, waiting at most 10 s.
     ''' </summary>
-    Private Function GetLocationData(ByVal URL As String) As Object
+    Private Function GetLocationData(ByVal URL As String) As String
 
         Dim strRet As String
 
@@ -234,7 +234,7 @@ discoverEnd:
     ''' Builds one block: a "===" line, then "Key: value" lines that CheckAndSetData parses. Returns
     ''' "" when there is no root element.
     ''' </summary>
-    Private Function GetDataFromXml(ByVal XML As String) As Object
+    Private Function GetDataFromXml(ByVal XML As String) As String
         Dim vFriendlyName As String = ""
         Dim vManufacturer As String = ""
         Dim vModelDescription As String = ""
@@ -330,11 +330,9 @@ discoverEnd:
     Private Sub CheckAndSetData(ByVal strResult As String)
 
         Dim strArray As String()
-        Dim strData As String
-        strData = strResult
 
         ' The part before the "===" marker is empty and never passes the check below.
-        strArray = strData.Split(New String() {"==="}, StringSplitOptions.None)
+        strArray = strResult.Split(New String() {"==="}, StringSplitOptions.None)
 
         If UBound(strArray) >= 0 Then
             Dim i As Integer
