@@ -1,4 +1,4 @@
-''' <summary>Jobs 2 to 5 through Form1, with the ini pointing BROADCAST and MULTICAST at 127.0.0.1.</summary>
+''' <summary>The three searches and 中止 through Form1, with the ini pointing BROADCAST and MULTICAST at 127.0.0.1.</summary>
 Public Class DiscoveryTests
     Implements IClassFixture(Of CameraStandInFixture)
 

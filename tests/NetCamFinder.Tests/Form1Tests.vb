@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Jobs 1, 6, 8 and 9 through Form1 as My.Application makes it, before any search.
+''' Start, CSV save, close and resize through Form1 as My.Application makes it, before any search.
 ''' </summary>
 Public Class Form1Tests
 

@@ -1,4 +1,4 @@
-''' <summary>Jobs 6 to 8 on the rows of an ONVIF search of the stand-in's cameras, or on a running search.</summary>
+''' <summary>CSV save, opening a camera and closing, on the rows of an ONVIF search of the stand-in's cameras, or on a running search.</summary>
 Public Class FoundCameraTests
     Implements IClassFixture(Of CameraStandInFixture)
 
