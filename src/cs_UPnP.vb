@@ -10,7 +10,6 @@ Public Class cs_UPnP
 
     Private remoteHost As String
     Private remotePort As Integer
-    Private localPort As Integer
 
     Private SetData As SetDataFromUPnPDelegate
     Private F1 As Form1
